@@ -860,11 +860,12 @@ Public Class Connection
                                         'if transition name is valid execute it
                                         If Not (String.IsNullOrEmpty(transition)) Then
                                             Dim trans = wf.WorkflowTransitions(transition)
-                                            ' The named transition is used only when its source
-                                            ' state's name equals the target state's name. Names
-                                            ' are compared, not IDs, and a mismatch falls through
-                                            ' to the search below.
-                                            If trans.SourceState.Name = targetState.Name Then
+                                            ' The named transition is used only when it leads
+                                            ' into the target state (its target state's name
+                                            ' equals the target state's name). Names are compared,
+                                            ' not IDs, and a mismatch falls through to the search
+                                            ' below.
+                                            If trans.TargetState.Name = targetState.Name Then
                                                 .ExecuteTransition(trans, comments, todopersons, dpersons)
                                                 Return
                                             End If
@@ -900,7 +901,7 @@ Public Class Connection
                                     Dim trans = wf.WorkflowTransitions(transition)
                                     ' Same name rule as in the revision branch. On a match, the
                                     ' search for a starting transition below is skipped.
-                                    If trans.SourceState.Name = targetState.Name Then
+                                    If trans.TargetState.Name = targetState.Name Then
                                         .ExecuteTransition(trans, comments, todopersons, dpersons)
                                         noMatchedTransition = False
                                     End If

@@ -35,7 +35,7 @@ Friend Module Host
         env.UserRoles.Add(New BCUserRole("Reviewer"))
         env.WorkflowDefinitions.Add(Workflow("Review", "Begin=1,Draft=0,Review=0,End=2", "Start=Begin>Draft,Submit=Draft>Review,Approve=Review>End"))
         env.WorkflowDefinitions.Add(Workflow("Other", "Open=1,Work=0,Closed=2", "Go=Open>Work,Finish=Work>Closed"))
-        env.WorkflowDefinitions.Add(Workflow("Loose", "Start=1,Doing=0", ""))
+        env.WorkflowDefinitions.Add(Workflow("Loose", "Start=1,Doing=0,Done=2", ""))
         Return repo
     End Function
 
