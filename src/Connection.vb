@@ -657,9 +657,6 @@ Public Class Connection
                 AddDocumentTypesFiltersToSQ(rd.Repository, sq, currentDoctypes)
                 'Add Property filters
                 AddPropertyFiltersToSQ(rd.Repository, sq, property1, vCriteria, vValues)
-                'Unique values add criteria for non empty property
-                AddPropertyFilterSQ(rd.Repository, sq, psname & "." & ondername, OperatorKind.opNotEmpty, "")
-                AddPropertyFilterSQ(rd.Repository, sq, psname & "." & ondername, OperatorKind.opNotEqual, "")
                 'Execute query with simple sort order
                 Using pset As BCPropertySet = rd.Repository.Environment.PropertySets(psname)
                     'Get index returned by LoadPropertyValues function. SelectCustom name is created without psname
@@ -668,6 +665,11 @@ Public Class Connection
                     ' -1 means the name is not a definition of the set, which raises the error
                     ' below instead of returning a result.
                     If pindex <> -1 Then
+                        ' The filters on the property are added once it is known to be in the set,
+                        ' so that a missing name reaches the error below.
+                        'Unique values add criteria for non empty property
+                        AddPropertyFilterSQ(rd.Repository, sq, psname & "." & ondername, OperatorKind.opNotEmpty, "")
+                        AddPropertyFilterSQ(rd.Repository, sq, psname & "." & ondername, OperatorKind.opNotEqual, "")
                         '9274 replace tableview-based property result to BCReadOnlyCollection
                         Using tv As BCReadOnlyCollection(Of BCDocument) = rd.Repository.ExecuteQuery(sq, pset.PropertyDefs)
                             ' The value is read from column 4 + pindex of a query run with all
