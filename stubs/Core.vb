@@ -17,7 +17,7 @@ Namespace BlueCieloECM.InnoCielo.Meridian
     ''' </summary>
     Public Class BCObject
         Inherits DisposableObject
-        Private ReadOnly _id As String = VaultData.NewID()
+        Private _id As String
         Private _name As String
 
         Public Sub New(Optional ByVal name As String = "")
@@ -26,6 +26,7 @@ Namespace BlueCieloECM.InnoCielo.Meridian
 
         Public Overridable ReadOnly Property ID As String
             Get
+                If _id Is Nothing Then _id = VaultData.NewID()
                 Return _id
             End Get
         End Property
