@@ -93,8 +93,11 @@ Public Class Connection
     ''' </summary>
     Private Sub CloseRepository(ByVal vaultidentifier As String, ByVal dr As BCRepository)
         If Not String.IsNullOrEmpty(vaultidentifier) Then
-            dr.Commit()
-            dr.Dispose()
+            Try
+                dr.Commit()
+            Finally
+                dr.Dispose()
+            End Try
         End If
     End Sub
 
@@ -962,17 +965,18 @@ Public Class Connection
                     End Using
                 End Using
             Else
-                Using svp = Services
-                    Using ob As New BCObjectExtender(doc, svp, New WinWrapper(Process.GetCurrentProcess.MainWindowHandle))
-                        ob.RunNewWizard()
-                        bresult = True
-                    End Using
+                ' The shared Services belong to the host and stay undisposed.
+                Using ob As New BCObjectExtender(doc, Services, New WinWrapper(Process.GetCurrentProcess.MainWindowHandle))
+                    ob.RunNewWizard()
+                    bresult = True
                 End Using
             End If
         Catch ex As Exception
-            'catch error -2147213281
+            'catch error -2147213281, any other error reaches the caller
             If ex.InnerException IsNot Nothing AndAlso TypeOf ex.InnerException Is System.Runtime.InteropServices.COMException AndAlso CType(ex.InnerException, System.Runtime.InteropServices.COMException).ErrorCode = -2147213281 Then
                 bresult = True
+            Else
+                Throw
             End If
         End Try
         ShowAnyWizard = bresult
@@ -1115,9 +1119,6 @@ Public Class Connection
     Private Function CreatePath(ByVal dr As BCRepository, ByVal path As String) As BCFolder
         Dim fld As BCFolder = dr.Root
         Dim i As Integer
-        ' Every error in the rest of this function is suppressed. A failed lookup of a missing
-        ' child therefore leaves nfld as Nothing, which leads to the folder being created.
-        On Error Resume Next
         ' The trailing separator makes the last segment end in "\", so the loop picks it up like
         ' the others.
         path = path & "\"
@@ -1130,7 +1131,11 @@ Public Class Connection
                 ' nfld is reset before each lookup so that a failed lookup cannot leave the
                 ' previous segment's folder in it and skip creating the new one.
                 nfld = Nothing
+                ' Only the lookup's error is suppressed: a missing child leaves nfld as Nothing,
+                ' which leads to the folder being created. Errors creating or naming it reach the caller.
+                On Error Resume Next
                 nfld = fld.Elements(FSObjectKind.fsoFolder)(path2)
+                On Error GoTo 0
                 If nfld Is Nothing Then
                     nfld = fld.NewFolder()
                     nfld.DisplayName = path2

@@ -77,12 +77,15 @@ Class RepositoryHolder
         End If
 
         If _commitAndDispose Then
-            ' A revoked repository is not committed, but it is still disposed below.
-            If Not _repository.IsRevoked Then
-                Me._repository.Commit()
-            End If
-
-            DirectCast(Me._repository, DisposableObject).Dispose()
+            ' A revoked repository is not committed, but it is still disposed below, as it is
+            ' when Commit throws.
+            Try
+                If Not _repository.IsRevoked Then
+                    Me._repository.Commit()
+                End If
+            Finally
+                DirectCast(Me._repository, DisposableObject).Dispose()
+            End Try
         Else
             DirectCast(Me._repository, DisposableObject).Dispose()
         End If

@@ -8,6 +8,7 @@ Namespace BlueCieloECM.InnoCielo.Meridian.Client
         Private _options As ItemOptionFlags
 
         Public Sub New(ByVal folder As BCFolder, ByVal services As BCServiceProvider)
+            If services IsNot Nothing AndAlso services.Disposed Then Throw New ObjectDisposedException("BCServiceProvider")
             _folder = folder
         End Sub
 

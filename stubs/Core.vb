@@ -3,12 +3,13 @@
 Namespace BlueCieloECM.InnoCielo.Meridian
 
     ''' <summary>
-    ''' Base of the host's objects. Dispose releases nothing that a later call needs.
+    ''' Base of the host's objects. Dispose releases nothing that a later call needs, but a
+    ''' service provider's.
     ''' </summary>
     Public Class DisposableObject
         Implements IDisposable
 
-        Public Sub Dispose() Implements IDisposable.Dispose
+        Public Overridable Sub Dispose() Implements IDisposable.Dispose
         End Sub
     End Class
 
@@ -152,8 +153,13 @@ Namespace BlueCieloECM.InnoCielo.Meridian
     Public Class BCServiceProvider
         Inherits DisposableObject
         Private ReadOnly _services As New Dictionary(Of Guid, Object)
+        Friend Disposed As Boolean
 
         Public Sub New(ByVal repository As BCRepository)
+        End Sub
+
+        Public Overrides Sub Dispose()
+            Disposed = True
         End Sub
 
         ''' <summary>

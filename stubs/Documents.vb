@@ -137,6 +137,10 @@ Namespace BlueCieloECM.InnoCielo.Meridian
                 Return Data.Name
             End Get
             Set(ByVal value As String)
+                ' Paths must lead to one object, so a name that another element of the folder holds is refused.
+                If Data.Parent IsNot Nothing AndAlso Data.Parent.Children.Any(Function(c) c IsNot Data AndAlso String.Equals(c.Name, value, StringComparison.OrdinalIgnoreCase)) Then
+                    Throw New InvalidOperationException("The folder already holds an element named " & value)
+                End If
                 Data.Name = value
             End Set
         End Property

@@ -26,9 +26,12 @@ Public Class ClientTests
                                    End Sub
             timer.Start()
             _conn.ShowWizard(_vault, id)
-            Call New Connection With {.Repository = _repo, .Services = New BCServiceProvider(_repo)}.ShowWizard("", id)
+            Dim scripted As New Connection With {.Repository = _repo, .Services = New BCServiceProvider(_repo)}
+            scripted.ShowWizard("", id)
+            Assert.NotEmpty(scripted.CreateNewDocumentLocal("\A", "next.txt"))
         End Using
         Assert.Equal({"plan.txt", "plan.txt"}, titles)
+        Assert.ThrowsAny(Of Exception)(Sub() _conn.ShowWizard(_vault, ""))
     End Sub
 
     <Fact>

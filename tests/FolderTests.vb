@@ -10,6 +10,8 @@ Public Class FolderTests
         Assert.True(_conn.FolderExists(_vault, id))
         Assert.Equal(New Object() {id, "B"}, _conn.GetFolderInformation(_vault, id, Nothing))
         Assert.Equal(New Object() {"X2"}, _conn.GetFolderInformation(_vault, id, "Site.Code"))
+        AddDocument(_conn, _vault, "C")
+        Assert.ThrowsAny(Of Exception)(Function() _conn.CreateNewFolder(_vault, "\A\C\D"))
     End Sub
 
     <Fact>
