@@ -222,10 +222,8 @@ Public Class Connection
     ''' document's ID. documentpath follows the CreatePath rule and must start with "\".
     ''' </summary>
     Public Function CreateNewDocument(ByVal vaultidentifier As String, ByVal documentpath As String, ByVal filename As String, Optional ByVal doctypename As String = "", Optional ByVal sourcefilefullpath As String = "", Optional ByVal properties As Object = Nothing, Optional ByVal values As Object = Nothing) As String
-        Dim step1 As Integer = 0
         Using rd As RepositoryHolder = GetRepositoryHolder(vaultidentifier)
             Using fld As BCFolder = CreatePath(rd.Repository, documentpath)
-                step1 = 2
 
                 Using svp As New BCServiceProvider(rd.Repository)
                     ' This object is registered as client app and import host, so the folder UI's
@@ -234,34 +232,26 @@ Public Class Connection
                     svp(GetType(BlueCieloECM.InnoCielo.Interop.AMEdmUI.IAMImportHost).GUID) = Me
 
                     Using fui As New BCFolderUI(fld, svp)
-                        step1 = 3
-                        Using DT As BCDocumentType = Nothing
-                            If doctypename <> "" Then
-                                'If doc type specified, then load it
-                                Dim selectedType As BCDocumentType = rd.Repository.Environment.DocumentTypes(doctypename)
+                        If doctypename <> "" Then
+                            'If doc type specified, then load it
+                            Dim selectedType As BCDocumentType = rd.Repository.Environment.DocumentTypes(doctypename)
+                        End If
+                        'pros 8448 -perform import agains script node: PerformCheckIn, otherwise import will fail
+                        'User might already by a created revision, no need to check out
+                        fui.SetOptions(ItemOptionFlags.OPTION_PERFORMCHECKIN)
+                        Using doc As BCDocument = fui.NewDocument(Nothing, filename, doctypename, "", sourcefilefullpath)
+                            CreateNewDocument = doc.ID
+                            'update new document and folder properties
+                            If properties IsNot Nothing Then
+                                'update or insert properties
+                                Dim bstrPropertyNames() As String = ConvertToStringArray(properties)
+                                ' Names and values are paired by index. A scalar for each
+                                ' gives one pair, and if values is omitted, Nothing is passed
+                                ' as the values array.
+                                Dim bstrValues() As Object = ConvertToVariantArray(values)
+                                'now call SavePropertyValues
+                                rd.Repository.SavePropertyValues(doc, bstrPropertyNames, bstrValues)
                             End If
-                            step1 = 4
-                            'pros 8448 -perform import agains script node: PerformCheckIn, otherwise import will fail
-                            'User might already by a created revision, no need to check out
-                            fui.SetOptions(ItemOptionFlags.OPTION_PERFORMCHECKIN)
-                            step1 = 5
-                            Using doc As BCDocument = fui.NewDocument(Nothing, filename, doctypename, "", sourcefilefullpath)
-                                step1 = 6
-                                CreateNewDocument = doc.ID
-                                step1 = 7
-                                'update new document and folder properties
-                                If properties IsNot Nothing Then
-                                    'update or insert properties
-                                    Dim bstrPropertyNames() As String = ConvertToStringArray(properties)
-                                    ' Names and values are paired by index. A scalar for each
-                                    ' gives one pair, and if values is omitted, Nothing is passed
-                                    ' as the values array.
-                                    Dim bstrValues() As Object = ConvertToVariantArray(values)
-                                    'now call SavePropertyValues
-                                    rd.Repository.SavePropertyValues(doc, bstrPropertyNames, bstrValues)
-                                End If
-                                step1 = 8
-                            End Using
                         End Using
 
                     End Using
@@ -275,7 +265,6 @@ Public Class Connection
 
             End Using
         End Using
-        step1 = 9
     End Function
 
     ''' <summary>
@@ -1830,24 +1819,18 @@ Public Class Connection
     'Creates a new sub folder with intermediate folders if not existing, folders have root folder type
     '2011-12-05, enabled script updates
     Public Function CreateNewDocumentLocal(ByVal folderPath As String, ByVal fileName As String, Optional ByVal docTypeName As String = "", Optional ByVal sourceFilePath As String = "", Optional ByVal properties As Object = Nothing, Optional ByVal values As Object = Nothing) As String
-        Dim step1 As Integer = 0
         ' Uses the shared Repository and Services as they are. There is no vault identifier, no
         ' holder and no commit, and no host objects are registered as in CreateNewDocument.
         Dim dr As BCRepository = Repository
         Using fld As BCFolder = CreatePath(dr, folderPath)
-            step1 = 2
             'process import link and display
             'Handle status check in from edm-ui
             Using fui As New BCFolderUI(fld, Services)
-                step1 = 3
                 fui.SetOptions(ItemOptionFlags.OPTION_PERFORMCHECKIN)
-                step1 = 4
                 'pros 8448 This option is not supported by Extract in ver 3.6
 
                 Using doc As BCDocument = fui.NewDocument(Nothing, fileName, docTypeName, "", sourceFilePath)
-                    step1 = 5
                     CreateNewDocumentLocal = doc.ID
-                    step1 = 6
                     ' 20091201: I propose to save the propertyvalues to the metabase after a new file has been imported. 
                     ' In the above code the new file is always imported "as 1st version" 
                     ' in AM Server. "As 1st version" means, that no additional versions, annotations etc 
@@ -1863,12 +1846,10 @@ Public Class Connection
                         dr.SavePropertyValues(doc, bstrPropertyNames, bstrValues)
                     End If
 
-                    step1 = 7
                 End Using
 
             End Using
         End Using
-        step1 = 8
     End Function
 
 End Class
