@@ -29,27 +29,27 @@ Public Class Connection
             ' with no backslash gives one entry.
             Dim addr() As String = Split(vaultaddress, "\", -1)
 
-            Using BCVaultLink1 As New BCVaultLink()
+            Using vaultLink As New BCVaultLink()
                 ' A single entry is a bare name, which is set as the data store name with no
                 ' machine.
                 If UBound(addr) = 0 Then
-                    BCVaultLink1.DataStoreName = addr(0)
+                    vaultLink.DataStoreName = addr(0)
                 Else
                     ' With five entries, VaultName comes from the last segment and the data store
                     ' from the fourth. With four entries, the fourth segment becomes the data
                     ' store and VaultName stays empty, so "\\vmdemo\myvault" gives machine
                     ' "vmdemo" and data store "myvault".
                     If UBound(addr) = 4 Then
-                        BCVaultLink1.VaultName = addr(4)
+                        vaultLink.VaultName = addr(4)
                     Else
-                        BCVaultLink1.VaultName = "" 'may to be set?
+                        vaultLink.VaultName = "" 'may to be set?
                     End If
-                    BCVaultLink1.DataStoreName = addr(3)
-                    BCVaultLink1.MachineName = addr(2)
+                    vaultLink.DataStoreName = addr(3)
+                    vaultLink.MachineName = addr(2)
                 End If
                 ' The link is disposed when the Using block ends; only the repository it created
                 ' is handed back.
-                Return BCVaultLink1.CreateVault()
+                Return vaultLink.CreateVault()
             End Using
         Catch ex As Exception
             ' Any other entry count makes the indexing above throw. That error, and any failure of
@@ -440,18 +440,18 @@ Public Class Connection
     'F1 documentation does not describe the parameters types correctly to code in VBS
     Public Function FindDocuments(ByVal vaultidentifier As String, Optional ByVal Wildcard As String = "*.*", Optional ByVal documenttypenames As Object = Nothing, Optional ByVal properties As Object = Nothing, Optional ByVal criterias As Object = Nothing, Optional ByVal values As Object = Nothing) As Object
         Dim currentDoctypes() As Object = ConvertToVariantArray(documenttypenames)
-        Dim property1() As String = ConvertToStringArray(properties)
+        Dim propertyNames() As String = ConvertToStringArray(properties)
         Dim vCriteria() As Object = ConvertToVariantArray(criterias)
         Dim vValues() As Object = ConvertToVariantArray(values)
         ' Property filters are all or nothing: properties, criteria and values must all be Nothing
         ' or all be given with equal upper bounds. Scalars count as one-element arrays, so
         ' "Custom.Title", "EQ", "X" is accepted, while two properties with one value raises.
-        If Not (property1 Is Nothing And vCriteria Is Nothing And vValues Is Nothing) Then
+        If Not (propertyNames Is Nothing And vCriteria Is Nothing And vValues Is Nothing) Then
 
-            If property1 Is Nothing Or vCriteria Is Nothing Or vValues Is Nothing Then
+            If propertyNames Is Nothing Or vCriteria Is Nothing Or vValues Is Nothing Then
                 ' Err.Raise throws here, so mismatched input never reaches the query.
                 Err.Raise(-1, , "The arrays of properties, criteria and values should be the same length" & Err.Description)
-            ElseIf Not (UBound(property1) = UBound(vCriteria)) Or Not (UBound(property1) = UBound(vValues)) Then
+            ElseIf Not (UBound(propertyNames) = UBound(vCriteria)) Or Not (UBound(propertyNames) = UBound(vValues)) Then
                 Err.Raise(-1, , "The arrays of properties, criteria and values should be the same length" & Err.Description)
             End If
             ' Criteria given as strings are turned into OperatorKind values before the filters are
@@ -466,7 +466,7 @@ Public Class Connection
                 'Add Doc Type filter
                 AddDocumentTypesFiltersToSQ(rd.Repository, sq, currentDoctypes)
                 'Add Property filters
-                AddPropertyFiltersToSQ(rd.Repository, sq, property1, vCriteria, vValues)
+                AddPropertyFiltersToSQ(rd.Repository, sq, propertyNames, vCriteria, vValues)
                 'Execute query with simple sort order
                 Using tv As BCReadOnlyCollection(Of BCDocument) = rd.Repository.ExecuteQuery(sq)
                     'Construct return value with code here
@@ -618,28 +618,28 @@ Public Class Connection
     ''' </summary>
     Public Function GetUniqueValues(ByVal vaultidentifier As String, ByVal SelectCustomPropertyName As String, Optional ByVal Wildcard As String = "*.*", Optional ByVal documenttypenames As Object = Nothing, Optional ByVal properties As Object = Nothing, Optional ByVal criterias As Object = Nothing, Optional ByVal values As Object = Nothing) As Object
         Dim currentDoctypes() As Object = ConvertToVariantArray(documenttypenames)
-        Dim property1() As String = ConvertToStringArray(properties)
+        Dim propertyNames() As String = ConvertToStringArray(properties)
         Dim vCriteria() As Object = ConvertToVariantArray(criterias)
         Dim vValues() As Object = ConvertToVariantArray(values)
         ' Follows the same rule as FindDocuments: properties, criteria and values are either all
         ' Nothing or all given with equal upper bounds. Criteria are not passed through
         ' AllowFlexibleCriteria here, so they must be values that convert to OperatorKind.
-        If property1 Is Nothing Or vCriteria Is Nothing Or vValues Is Nothing Then
-            If Not (property1 Is Nothing And vCriteria Is Nothing And vValues Is Nothing) Then
+        If propertyNames Is Nothing Or vCriteria Is Nothing Or vValues Is Nothing Then
+            If Not (propertyNames Is Nothing And vCriteria Is Nothing And vValues Is Nothing) Then
                 Err.Raise(-1, , "The arrays of properties, criteria and values should be the same length" & Err.Description)
             End If
-        ElseIf Not (UBound(property1) = UBound(vCriteria)) Or Not (UBound(property1) = UBound(vValues)) Then
+        ElseIf Not (UBound(propertyNames) = UBound(vCriteria)) Or Not (UBound(propertyNames) = UBound(vValues)) Then
             Err.Raise(-1, , "The arrays of properties, criteria and values should be the same length" & Err.Description)
         End If
 
         ' Splits at the first dot only. "Title" gives set "Custom" and name "Title",
         ' "Statistics.Title" gives "Statistics" and "Title", and "A.B.C" gives "A" and "B.C".
         Dim psname As String = "Custom"
-        Dim ondername As String = SelectCustomPropertyName
+        Dim propname As String = SelectCustomPropertyName
         Dim dotIndex As Integer = SelectCustomPropertyName.IndexOf(".")
         If dotIndex >= 0 Then
             psname = SelectCustomPropertyName.Substring(0, dotIndex)
-            ondername = SelectCustomPropertyName.Substring(dotIndex + 1)
+            propname = SelectCustomPropertyName.Substring(dotIndex + 1)
         End If
         Using rd As RepositoryHolder = GetRepositoryHolder(vaultidentifier)
             Using sq As BCSearchQuery = rd.Repository.NewSearchQuery
@@ -648,11 +648,11 @@ Public Class Connection
                 'Add Doc Type filter
                 AddDocumentTypesFiltersToSQ(rd.Repository, sq, currentDoctypes)
                 'Add Property filters
-                AddPropertyFiltersToSQ(rd.Repository, sq, property1, vCriteria, vValues)
+                AddPropertyFiltersToSQ(rd.Repository, sq, propertyNames, vCriteria, vValues)
                 'Execute query with simple sort order
                 Using pset As BCPropertySet = rd.Repository.Environment.PropertySets(psname)
                     'Get index returned by LoadPropertyValues function. SelectCustom name is created without psname
-                    Dim pindex As Integer = GetPropertyIndex(pset, ondername)
+                    Dim pindex As Integer = GetPropertyIndex(pset, propname)
 
                     ' -1 means the name is not a definition of the set, which raises the error
                     ' below instead of returning a result.
@@ -660,8 +660,8 @@ Public Class Connection
                         ' The filters on the property are added once it is known to be in the set,
                         ' so that a missing name reaches the error below.
                         'Unique values add criteria for non empty property
-                        AddPropertyFilterSQ(rd.Repository, sq, psname & "." & ondername, OperatorKind.opNotEmpty, "")
-                        AddPropertyFilterSQ(rd.Repository, sq, psname & "." & ondername, OperatorKind.opNotEqual, "")
+                        AddPropertyFilterSQ(rd.Repository, sq, psname & "." & propname, OperatorKind.opNotEmpty, "")
+                        AddPropertyFilterSQ(rd.Repository, sq, psname & "." & propname, OperatorKind.opNotEqual, "")
                         '9274 replace tableview-based property result to BCReadOnlyCollection
                         Using tv As BCReadOnlyCollection(Of BCDocument) = rd.Repository.ExecuteQuery(sq, pset.PropertyDefs)
                             ' The value is read from column 4 + pindex of a query run with all
@@ -1319,7 +1319,7 @@ Public Class Connection
     End Sub
 
     'Add Property filters
-    Private Sub AddPropertyFilterSQ(ByVal dr As BCRepository, ByVal sq As BCSearchQuery, ByVal property1 As String, ByVal oper As OperatorKind, ByVal value As Object)
+    Private Sub AddPropertyFilterSQ(ByVal dr As BCRepository, ByVal sq As BCSearchQuery, ByVal propertyName As String, ByVal oper As OperatorKind, ByVal value As Object)
         'For a new approach see: Add filter, then optionaly change the property:
         'BCRepository.NewSearchQuery.PropertyFilters.Add query, then properties of the filter can be changed, maybe additional properties are needed
         'New function: BCreateuery.DocumentTypeFilters.Add(document types), remove document type filter functions from other places
@@ -1330,10 +1330,10 @@ Public Class Connection
         propertyfilter.Operator = oper
         propertyfilter.Value = value
         ' An empty name leaves the filter without a property.
-        If property1 <> "" Then
+        If propertyName <> "" Then
             'separate the propertyset and property name parts of the lastupdated property
-            pspart = UCase(Left(property1, InStr(1, property1, ".") - 1))
-            propertypart = Mid(property1, InStr(1, property1, ".") + 1)
+            pspart = UCase(Left(propertyName, InStr(1, propertyName, ".") - 1))
+            propertypart = Mid(propertyName, InStr(1, propertyName, ".") + 1)
             propertyfilter.Property = dr.Environment.PropertySets(pspart).PropertyDefs(propertypart)
         End If
     End Sub
@@ -1414,8 +1414,8 @@ Public Class Connection
     'Call function handler in VBS file. In the VBS file, an attached file to the doc-object can have Propmaps. You can call a function defined in a Propmap (see "InvokeVBSFunction" in PropMap) without setting properties. Name of the function has to be equivalent with the name of the function in the VBS-file. Properties need to be stored as Tag values. If you have several functions in the file use If-Else, Select Case or n-mal IF Not for error-handling. Also you can add the propmap in a separate VBS-propmap.
     Public Function CallVBScript(ByVal vaultidentifier As String, ByVal docid As String, ByVal functionname As String, ByVal args As Object) As Object
         Dim rd As BCRepository = Nothing
-        Using rd2 As RepositoryHolder = GetRepositoryHolder(vaultidentifier)
-            rd = rd2.Repository
+        Using holder As RepositoryHolder = GetRepositoryHolder(vaultidentifier)
+            rd = holder.Repository
             Dim fso As BCFSObject
             ' Only Nothing selects the root folder. An empty string is passed to GetFSObject like
             ' any other ID.
