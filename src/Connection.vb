@@ -132,8 +132,8 @@ Public Class Connection
 
     ''' <summary>
     ''' Ends editing. In work isolation mode the draft version is closed. Otherwise, with bit 4096
-    ''' of the status set, the first transition whose target state has type 2 is run. Without that
-    ''' bit, flags 32, 64, 256 and 1 are tried in that order, each checked afresh.
+    ''' of the status set, the first transition whose target state is an end state is run. Without
+    ''' that bit, flags 32, 64, 256 and 1 are tried in that order, each checked afresh.
     ''' </summary>
     Private Function SubmitWorkingCopy(ByVal hwnd As Long, ByVal doc As BCDocument, Optional ByVal comment As String = "") As Boolean
         If doc.Repository.WorkIsolationMode Then
@@ -148,7 +148,7 @@ Public Class Connection
                         ' Collection order decides which transition is used when several qualify.
                         ' If none qualifies, the result is taken from the Err object below.
                         For Each trans As BCWorkflowTransition In .WorkflowDef.WorkflowTransitions
-                            If trans.TargetState.Type = CType(2, WorkflowStateKind) Then
+                            If trans.TargetState.Type = WorkflowStateKind.wskEnd Then
                                 ' Rerouting to the source state first puts the document where the
                                 ' transition starts, so the transition can be executed from any
                                 ' current state.
@@ -867,12 +867,12 @@ Public Class Connection
                                         'try to find transition with target state
                                         Dim transitions As BCCollection(Of BCWorkflowTransition) = wf.WorkflowTransitions
                                         ' Takes the first transition, in collection order, whose
-                                        ' target state has type 2. The document is rerouted to
+                                        ' target state is an end state. The document is rerouted to
                                         ' that transition's source and the transition is executed,
                                         ' whichever targetState was requested.
                                         For index = 0 To transitions.Count - 1
                                             Dim trans = transitions(index)
-                                            If trans.TargetState.Type = CType(2, WorkflowStateKind) Then
+                                            If trans.TargetState.Type = WorkflowStateKind.wskEnd Then
                                                 .RerouteToState(trans.SourceState, comments, todopersons)
                                                 .ExecuteTransition(trans, comments, todopersons, dpersons)
                                                 Return
