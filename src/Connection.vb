@@ -1114,20 +1114,20 @@ Public Class Connection
         path = Mid(path, 2)
         i = InStr(1, path, "\")
         Do While i <> 0
-            Dim path2 As String = Left(path, i - 1)
+            Dim segment As String = Left(path, i - 1)
             Dim nfld As BCFolder
-            If path2 <> "" Then
+            If segment <> "" Then
                 ' nfld is reset before each lookup so that a failed lookup cannot leave the
                 ' previous segment's folder in it and skip creating the new one.
                 nfld = Nothing
                 ' Only the lookup's error is suppressed: a missing child leaves nfld as Nothing,
                 ' which leads to the folder being created. Errors creating or naming it reach the caller.
                 On Error Resume Next
-                nfld = fld.Elements(FSObjectKind.fsoFolder)(path2)
+                nfld = fld.Elements(FSObjectKind.fsoFolder)(segment)
                 On Error GoTo 0
                 If nfld Is Nothing Then
                     nfld = fld.NewFolder()
-                    nfld.DisplayName = path2
+                    nfld.DisplayName = segment
                 End If
                 fld = nfld
             End If
